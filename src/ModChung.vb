@@ -192,7 +192,9 @@ End
                 Try
                     Dim ff As New FileInfor(fileInfor.Name, fileInfor.Directory.FullName, svPath)
                     ff.Ver = Reflection.AssemblyName.GetAssemblyName(filePath).Version.ToString
-                    obj.ListFile.Add(ff)
+                    SyncLock obj
+                        obj.ListFile.Add(ff)
+                    End SyncLock
                     ListChay(i) = True
                 Catch ex As Exception
                     ListChay(i) = True
