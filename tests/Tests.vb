@@ -111,7 +111,7 @@ Public Class Tests
 
     <Fact>
     Sub MayTram_TaiBanMoi_ChayLrMain()
-        ChayMayChu.Value.ToString()
+        Assert.NotNull(ChayMayChu.Value)
         Dim sDir = IO.Path.Combine(ThuMuc, "cli")
         Assert.Equal("LrMain 2.0.0.0 started in " & sDir, ChayTorvero("cli", MayB, "v1").Trim)
         Assert.Equal("2.0.0.0", Reflection.AssemblyName.GetAssemblyName(IO.Path.Combine(sDir, "LrMain.exe")).Version.ToString)
