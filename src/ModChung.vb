@@ -234,18 +234,18 @@ End
         If Not _sPathFile.Contains("\") AndAlso Not _sPathFile.Contains("/") Then
             _sPathFile = My.Application.Info.DirectoryPath & "\" & _sPathFile
         End If
-        Dim sourceFile As IO.FileStream = IO.File.OpenRead(_sPathFile)
-        Dim _oSoureExtract As IO.FileStream = IO.File.Create(_sDesFile)
-        Dim _oGZipSteamTranfer As IO.Compression.GZipStream = New IO.Compression.GZipStream(sourceFile, System.IO.Compression.CompressionMode.Decompress)
-        Dim _iExtractData As Integer
-        Do
-            _iExtractData = _oGZipSteamTranfer.ReadByte
-            If _iExtractData = -1 Then Exit Do
-            _oSoureExtract.WriteByte(CType(_iExtractData, Byte))
-        Loop
-        _oGZipSteamTranfer.Close()
-        sourceFile.Close()
-        _oSoureExtract.Close()
+        Using sourceFile As IO.FileStream = IO.File.OpenRead(_sPathFile), _oSoureExtract As IO.FileStream = IO.File.Create(_sDesFile)
+            Dim _oGZipSteamTranfer As IO.Compression.GZipStream = New IO.Compression.GZipStream(sourceFile, System.IO.Compression.CompressionMode.Decompress)
+            Dim _iExtractData As Integer
+            Do
+                _iExtractData = _oGZipSteamTranfer.ReadByte
+                If _iExtractData = -1 Then Exit Do
+                _oSoureExtract.WriteByte(CType(_iExtractData, Byte))
+            Loop
+            _oGZipSteamTranfer.Close()
+            sourceFile.Close()
+            _oSoureExtract.Close()
+        End Using
     End Sub
 
     Public Sub ShowStatus(Content As String, Optional Title As String = "PHẦN MỀM QUẢN LÝ BỆNH VIỆN", Optional Status As String = "")
@@ -330,6 +330,7 @@ End
         Return lstKQ.ToArray()
     End Function
     Sub KhoiTaoDuLieu()
+        Dim bLoiKetNoi As Boolean = False
 KT1:
 
         If mIni_ Is Nothing Then mIni_ = New clsIniFile
@@ -337,7 +338,7 @@ KT1:
         Dim sPathIni As String = My.Application.Info.DirectoryPath & "\connect.sys"
         Dim p As String = ""
 
-        If IO.File.Exists(sPathIni) Then
+        If IO.File.Exists(sPathIni) AndAlso Not bLoiKetNoi Then
 
             Dim s As String
             s = ""
@@ -360,11 +361,12 @@ KT1:
             If MsgBox("Có lỗi khi kết nối dữ liệu. Bạn có muốn xem lại cấu hình kết nối không ?", vbQuestion + vbYesNo) = vbYes Then
                 Dim myFr As New frmConfigConnect
                 myFr.ShowDialog()
+                bLoiKetNoi = False : GoTo KT1
             Else
                 Environment.Exit(0)
             End If
         End If
-        If Not duLieuLamViec_.CheckConnect() Then GoTo KT1
+        If Not duLieuLamViec_.CheckConnect() Then bLoiKetNoi = True : GoTo KT1
         clsFileServer.ConnectString = duLieuLamViec_.GetSqlConn()
         clsFileServer.IdMay = My.Computer.Name
     End Sub

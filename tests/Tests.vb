@@ -54,6 +54,20 @@ Public Class Tests
         KhoiTaoDuLieu()
         Assert.Equal({MayA, "his", "sa", "mk;'x", MayB}, {duLieuLamViec_.Server, duLieuLamViec_.DataSource, duLieuLamViec_.UserID, duLieuLamViec_.Password, duLieuLamViec_.Server2})
         Assert.Equal(duLieuLamViec_.GetSqlConn(), clsFileServer.ConnectString)
+        ' A connect.sys whose server does not answer: KhoiTaoDuLieu asks, and reads what frmConfigConnect saves.
+        IO.File.WriteAllLines(ThuMuc & "\connect.sys", {"[DB1]", "A1=" & MaHoa("127.0.0.1,1"), "A4=" & MaHoa("his")})
+        duLieuLamViec_ = New ConnectData("", "", "", "")
+        Dim tm As New Timer With {.Interval = 300, .Enabled = True}
+        AddHandler tm.Tick, Sub()
+                                For Each f As Form In Application.OpenForms
+                                    Dim fc = TryCast(f, frmConfigConnect)
+                                    If fc IsNot Nothing Then fc.txtServer.Text = MayA : fc.txtDataSource.Text = "his" : fc.txtUserID.Text = "sa" : fc.btnLuu.PerformClick() : Exit Sub
+                                    If f.AcceptButton IsNot Nothing Then f.AcceptButton.PerformClick() : Exit Sub
+                                Next
+                            End Sub
+        KhoiTaoDuLieu()
+        tm.Stop()
+        Assert.Equal(MayA, duLieuLamViec_.Server)
     End Sub
 
     <Fact>
