@@ -297,7 +297,6 @@ End
         Dim retObj = New clsVerInfor
         Dim arr = CutRegex(s, "(?<ketqua>\[.+?\])")
         Dim arrObj = arr(0).Split(New String() {"},{"}, StringSplitOptions.None)
-        Dim ss = s
         For Each p In arrObj
             Dim k As String = p.Replace("[{", "").Replace("}]", "")
             Dim arrKV = k.Split(New String() {""",""", """:"""}, StringSplitOptions.None)
@@ -324,7 +323,7 @@ End
         Dim mColl As MatchCollection = Regex.Matches(InputString, patem.Trim(), RegexOptions.IgnoreCase)
         For Each mMatch As Match In mColl
             If mMatch.Success Then
-                lstKQ.Add(mMatch.Value.ToString())
+                lstKQ.Add(mMatch.Value)
             End If
         Next
         Return lstKQ.ToArray()
@@ -336,26 +335,25 @@ KT1:
         If mIni_ Is Nothing Then mIni_ = New clsIniFile
 
         Dim sPathIni As String = My.Application.Info.DirectoryPath & "\connect.sys"
-        Dim p As String = ""
 
         If IO.File.Exists(sPathIni) AndAlso Not bLoiKetNoi Then
 
             Dim s As String
             s = ""
             s = GiaiMa(mIni_.ReadString("A1", "", "DB1", sPathIni))
-            If Not String.IsNullOrEmpty(s) Then p = s : duLieuLamViec_.Server = s
+            If Not String.IsNullOrEmpty(s) Then duLieuLamViec_.Server = s
             s = ""
             s = GiaiMa(mIni_.ReadString("A4", "", "DB1", sPathIni))
-            If Not String.IsNullOrEmpty(s) Then p = s : duLieuLamViec_.DataSource = s
+            If Not String.IsNullOrEmpty(s) Then duLieuLamViec_.DataSource = s
             s = ""
             s = GiaiMa(mIni_.ReadString("A2", "", "DB1", sPathIni))
-            If Not String.IsNullOrEmpty(s) Then p = s : duLieuLamViec_.UserID = s
+            If Not String.IsNullOrEmpty(s) Then duLieuLamViec_.UserID = s
             s = ""
             s = GiaiMa(mIni_.ReadString("A3", "", "DB1", sPathIni))
-            If Not String.IsNullOrEmpty(s) Then p = s : duLieuLamViec_.Password = s
+            If Not String.IsNullOrEmpty(s) Then duLieuLamViec_.Password = s
             s = ""
             s = GiaiMa(mIni_.ReadString("A5", "", "DB1", sPathIni))
-            If Not String.IsNullOrEmpty(s) Then p = s : duLieuLamViec_.Server2 = s
+            If Not String.IsNullOrEmpty(s) Then duLieuLamViec_.Server2 = s
 
         Else
             If MsgBox("Có lỗi khi kết nối dữ liệu. Bạn có muốn xem lại cấu hình kết nối không ?", vbQuestion + vbYesNo) = vbYes Then
@@ -375,7 +373,7 @@ KT1:
         Dim retStr As String
         Try
             If mStr.Length = 0 Then mStr = MaHoa("", mKey)
-            Dim byteInput() As Byte = New Byte(mStr.Length) {}
+            Dim byteInput() As Byte
             key = System.Text.Encoding.UTF8.GetBytes(String.Format("{0}BVSTV4", mKey).Substring(0, 8))
             Dim des As New System.Security.Cryptography.DESCryptoServiceProvider
             byteInput = Convert.FromBase64String(mStr)
